@@ -6,7 +6,7 @@ Public Class FaceDetect
     Private brunning As Boolean = False
     Private _frameQ As New System.Collections.Queue
 
-    Private FaceLocator As Object = Nothing
+    Private FaceLocator As Object = CreateObject("FaceLocator.FaceLocator")
 
     ''' <summary>
     ''' The timer enqueues on the UI thread while the worker dequeues, so every access goes through

@@ -55,6 +55,7 @@ Public Class MJPEGSource
             th.Abort()
             WaitforStop()
         End If
+        th = Nothing
     End Sub
 
     Public Event FrameReceived As CameraEventHandler Implements IVideoSource.FrameReceived
@@ -264,6 +265,7 @@ Public Class MJPEGSource
 
                         ' Start 1 looks for the blank line that ends the part headers. Start 2
                         ' looks for the boundary that ends the frame data.
+FindHeaders:
                         If Start = 1 Then
                             'Find End of headers
                             lFramestart = FindAry(buf, EndOfHeaders, searchpos, received)
@@ -315,6 +317,8 @@ Public Class MJPEGSource
                                 searchpos = cnt - received
                             End If
                         End While
+                        ' After a frame the rest of this read may hold the next part whole.
+                        If Start = 1 And received >= NewLineLen Then GoTo FindHeaders
                     End While
                 Catch ex As WebException
                     Trace.WriteLine(ex.Message & " " & ex.StackTrace)
