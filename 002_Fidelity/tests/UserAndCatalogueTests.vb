@@ -65,7 +65,7 @@ Public Class UserAndCatalogueTests
     Public Sub GetUsers_HonoursDateAndMembershipNumber()
         Dim sba = service.Args()
         Dim changed = GetUsers(sba, #6/1/2026#, "")
-        Assert.Contains(changed, Function(u) u.FirstName = "Bob" AndAlso u.Membership.Name = "Gold" AndAlso u.PriceBand.Name = "Junior")
+        Assert.Contains(changed, Function(u) u.FirstName = "Bob" AndAlso u.Membership.Name = "Gold" AndAlso u.PriceBand.Name = "Junior" AndAlso u.UserLevel.Name = "Member")
         Assert.DoesNotContain(changed, Function(u) u.FirstName = "Alice")
         Assert.Equal("Alice", GetUsers(sba, Nothing, "M1001").Single().FirstName)
     End Sub
