@@ -57,6 +57,7 @@ Public Class ControlTests
                 Dim last = PixelAt(view, 160, 120)
                 Assert.False(Camera.WaitFor(Function() PixelAt(view, 160, 120) <> last, 1), "frames still arrive after disconnect")
             Finally
+                view.disconnect()
                 view.FindForm().Close()
             End Try
         End Using
@@ -75,8 +76,8 @@ Public Class ControlTests
                     Assert.Equal(view.Size, shot.Size)
                     Assert.True(Near(shot.GetPixel(100, 75), Color.Red))
                 End Using
-                view.disconnect()
             Finally
+                view.disconnect()
                 view.FindForm().Close()
             End Try
         End Using
@@ -93,8 +94,8 @@ Public Class ControlTests
                 Assert.True(Camera.WaitFor(Function() HasAqua(view), 20), "no outline around the face")
                 view.URI = plainCam.URI
                 Assert.True(Camera.WaitFor(Function() Near(PixelAt(view, 160, 120), Color.Gray) AndAlso Not HasAqua(view), 20), "an outline without a face")
-                view.disconnect()
             Finally
+                view.disconnect()
                 view.FindForm().Close()
             End Try
         End Using
