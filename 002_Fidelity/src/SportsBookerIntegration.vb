@@ -251,7 +251,6 @@ Public Class SportsBookerIntegration
                 ' ':' in this pattern is the current culture's time separator.
                 sPostData &= String.Format("&dateTime={0:yyyy-MM-dd HH:mm:ss}", SinceDateModified)
             End If
-            sPostData = Uri.EscapeUriString(sPostData)
 
             ' Only the logged copy is masked. The request below still carries the password.
             Logger.LogEvent(MaskPasswords(sPostData))
@@ -323,7 +322,6 @@ Public Class SportsBookerIntegration
             If SinceDateModified.Equals(Nothing) = False Then
                 sPostData &= String.Format("&dateTime={0:yyyy-MM-dd HH:mm:ss}", SinceDateModified)
             End If
-            sPostData = Uri.EscapeUriString(sPostData)
 
             Logger.LogEvent(MaskPasswords(sPostData))
 
@@ -383,7 +381,6 @@ Public Class SportsBookerIntegration
                 sPostData &= String.Format("&dateTime={0:yyyy-MM-dd HH:mm:ss}", SinceDateModified)
             End If
             sPostData &= String.Format("&activityId={0}", ActivityId)
-            sPostData = Uri.EscapeUriString(sPostData)
 
             Logger.LogEvent(MaskPasswords(sPostData))
 
@@ -485,7 +482,6 @@ Public Class SportsBookerIntegration
             If SinceDateModified.Equals(Nothing) = False Then
                 sPostData &= String.Format("&dateTime={0:yyyy-MM-dd HH:mm:ss}", SinceDateModified)
             End If
-            sPostData = Uri.EscapeUriString(sPostData)
 
             Logger.LogEvent(MaskPasswords(sPostData))
 
@@ -530,7 +526,6 @@ Public Class SportsBookerIntegration
                                       Uri.EscapeDataString(getPaymentsUri), _
                                       Uri.EscapeDataString(sba.UserName), _
                                       Uri.EscapeDataString(sba.Password))
-            sPostData = Uri.EscapeUriString(sPostData)
 
             Logger.LogEvent(MaskPasswords(sPostData))
 
@@ -588,7 +583,6 @@ Public Class SportsBookerIntegration
                                       Uri.EscapeDataString(String.Join("|", paymentValue.ToArray())),
                                       Uri.EscapeDataString(bookingReference), Uri.EscapeDataString(transactionDescription),
                                       Uri.EscapeDataString(simpleResponse))
-            sPostData = Uri.EscapeUriString(sPostData)
 
             Logger.LogEvent(MaskPasswords(sPostData))
 
@@ -646,7 +640,6 @@ Public Class SportsBookerIntegration
                                       Uri.EscapeDataString(CStr(userId)), Uri.EscapeDataString(userEmail), Uri.EscapeDataString(userMembershipNumber),
                                       Uri.EscapeDataString(CStr(orderId)), Uri.EscapeDataString(CStr(orderItemId)),
                                       Uri.EscapeDataString(simpleResponse))
-            sPostData = Uri.EscapeUriString(sPostData)
 
             Logger.LogEvent(MaskPasswords(sPostData))
 
@@ -766,7 +759,6 @@ Public Class SportsBookerIntegration
                                       Uri.EscapeDataString(sba.Password),
                                       Uri.EscapeDataString(CStr(userId)), Uri.EscapeDataString(userEmail), Uri.EscapeDataString(userMembershipNumber),
                                       Uri.EscapeDataString(CStr(IIf(orderId > 0, orderId, String.Empty))))
-            sPostData = Uri.EscapeUriString(sPostData)
 
             Logger.LogEvent(MaskPasswords(sPostData))
 
@@ -821,7 +813,6 @@ Public Class SportsBookerIntegration
                                       Uri.EscapeDataString(CStr(userId)), Uri.EscapeDataString(userEmail), Uri.EscapeDataString(userMembershipNumber),
                                       myDate, Uri.EscapeDataString(CStr(days)),
                                       Uri.EscapeDataString(CStr(IIf(activityId > 0, activityId, String.Empty))))
-            sPostData = Uri.EscapeUriString(sPostData)
 
             Logger.LogEvent(MaskPasswords(sPostData))
 
@@ -1204,9 +1195,9 @@ Public Class SportsBookerIntegration
         Property PriceBandLevel As Integer
         ReadOnly Property MembershipId As Integer
             Get
-                ' Throws when Membership is Nothing. A single user element leaves Membership
-                ' Nothing, and PostData reads this property too, since only Membership itself is
-                ' on its ignore list.
+                ' 0 when Membership is Nothing, as a single user element leaves it. PostData reads
+                ' this property too, since only Membership itself is on its ignore list.
+                If Me.Membership Is Nothing Then Return 0
                 Return Me.Membership.Id
             End Get
         End Property
@@ -1359,7 +1350,6 @@ Public Class SportsBookerIntegration
                                       Uri.EscapeDataString(sba.UserName), _
                                       Uri.EscapeDataString(sba.Password),
                                       SinceDateModified, Uri.EscapeDataString(userMembershipNumber))
-            sPostData = Uri.EscapeUriString(sPostData)
 
             Logger.LogEvent(MaskPasswords(sPostData))
 
@@ -1404,7 +1394,6 @@ Public Class SportsBookerIntegration
                                       Uri.EscapeDataString(getMembershipUri), _
                                       Uri.EscapeDataString(sba.UserName), _
                                       Uri.EscapeDataString(sba.Password))
-            sPostData = Uri.EscapeUriString(sPostData)
 
             Logger.LogEvent(MaskPasswords(sPostData))
 
@@ -1439,7 +1428,7 @@ Public Class SportsBookerIntegration
     End Function
     ''' <summary>
     ''' Returns an empty User, not Nothing, when the reply has no user element. PriceBand,
-    ''' Membership and UserLevel stay Nothing on the result, so its MembershipId throws.
+    ''' Membership and UserLevel stay Nothing on the result, so its MembershipId is 0.
     ''' </summary>
     Public Shared Function GetUser(ByRef sba As sportBookerArgs, userId As Integer, userEmail As String, userMembershipNumber As String) As User
         Try
@@ -1506,7 +1495,6 @@ Public Class SportsBookerIntegration
                                       Uri.EscapeDataString(sba.Password),
                                       userId, Uri.EscapeDataString(userEmail), Uri.EscapeDataString(userMembershipNumber),
                                       startDate, endDate)
-            sPostData = Uri.EscapeUriString(sPostData)
 
             Logger.LogEvent(MaskPasswords(sPostData))
 
@@ -2198,8 +2186,9 @@ Public Class SportsBookerIntegration
     End Function
     Public Shared Function ResizeImage(SourceImage As Image, TargetWidth As Integer, TargetHeight As Integer) As Bitmap
         ' Declared as Bitmap so the call binds to the Bitmap overload below, not back to this one.
-        Dim oDestinationImage As New Bitmap(SourceImage)
-        Return ResizeImage(oDestinationImage, TargetWidth, TargetHeight)
+        Using oDestinationImage As New Bitmap(SourceImage)
+            Return ResizeImage(oDestinationImage, TargetWidth, TargetHeight)
+        End Using
     End Function
     ''' <summary>
     ''' Scales the whole source into TargetWidth x TargetHeight, keeping its aspect ratio and

@@ -9,7 +9,8 @@ Imports Fidelity.SportsBookerIntegration
 Public Class BookingService
     Implements IDisposable
     Public Const OperatorName As String = "desk"
-    Public Const OperatorPassword As String = "s3cret"
+    ' The '@' must reach the service escaped once.
+    Public Const OperatorPassword As String = "s3cret@1"
     Public ReadOnly Address As String
     Private ReadOnly server As Process
 

@@ -51,7 +51,7 @@ Public Class BookingTests
         Assert.Equal(3, AddItem(sba, CInt(order.Id), "1-20270106").OrderItems.Count)
         Dim removed = DelOrderItem(sba, 1, "", "", CInt(order.Id), CInt(order.OrderItems(1).Id), "")
         Assert.DoesNotContain(removed.OrderItems, Function(i) i.Product IsNot Nothing)
-        Assert.Equal(2, GetOrder(sba, 1, "", "", CInt(order.Id)).Single().OrderItems.Count)
+        Assert.Equal(2, GetOrder(sba, 0, "alice@example.com", "", CInt(order.Id)).Single().OrderItems.Count)
         Assert.Contains(GetOrder(sba, 1, "", "", 0), Function(o) o.Id = order.Id)
         Assert.Null(DelOrderItem(sba, 1, "", "", CInt(order.Id), 9999, ""))
         Assert.Equal("Order item 9999 not found", sba.anyErrors.Single().Description)
@@ -62,7 +62,7 @@ Public Class BookingTests
         Dim sba = service.Args()
         Dim before = GetAvailability(sba, 1, "", "", #1/7/2027#, 1, 1).Single().PrimaryAvailability
         Dim order = AddItem(sba, 0, "1-20270107")
-        Dim paid = Pay(sba, order, "8.5")
+        Dim paid = GetCheckout(sba, 1, "", "", CInt(order.Id), "desk", New List(Of String)({"1", "2"}), New List(Of String)({"4", "4.5"}), "REF" & order.Id, "test", "")
         Assert.NotEqual(Nothing, paid.CheckoutDate)
         Dim booking = paid.Bookings.Single()
         Assert.Equal("REF" & order.Id, booking.Reference)

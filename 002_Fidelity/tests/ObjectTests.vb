@@ -60,8 +60,8 @@ Public Class ObjectTests
         Assert.Contains("userMembershipId=2&", data)
         Assert.Contains("userBirthDate=04%2F12%2F1990%2000%3A00%3A00", data)
         Assert.DoesNotContain("userId=", data)
-        ' Without a Membership, MembershipId throws and the whole conversion gives "".
-        Assert.Equal("", New User().PostData)
+        ' Without a Membership the user's fields still go out, with MembershipId 0.
+        Assert.Contains("userMembershipId=0", New User With {.FirstName = "Ann"}.PostData)
     End Sub
 
     <Fact>
