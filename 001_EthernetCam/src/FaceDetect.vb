@@ -5,6 +5,7 @@ Public Class FaceDetect
     Public Event ObjectDetected(ByVal Rect As System.Drawing.Rectangle)
     Private brunning As Boolean = False
     Private _frameQ As New System.Collections.Queue
+    Private worker As Threading.Thread
 
     Private FaceLocator As Object = CreateObject("FaceLocator.FaceLocator")
 
@@ -20,12 +21,13 @@ Public Class FaceDetect
 
     ''' <summary>
     ''' brunning is set before Start so the loop does not exit at once. Each call starts another
-    ''' thread.
+    ''' thread, and an earlier worker ends once it is no longer the current one.
     ''' </summary>
     Public Sub StartDetection()
         Dim t As New Threading.Thread(AddressOf wrkDetectFace)
         t.Name = "FaceDetect"
         brunning = True
+        worker = t
         t.Start()
     End Sub
 
@@ -42,7 +44,7 @@ Public Class FaceDetect
         Dim PreviousRect As New System.Drawing.Rectangle(0, 0, 0, 0)
         Dim pr As New ArrayList
         If Not FaceLocator Is Nothing Then
-            While brunning
+            While brunning And worker Is Threading.Thread.CurrentThread
                 Dim Count As Integer = Queue.Synchronized(_frameQ).Count
                 If Count <> 0 Then
                     Dim bytes() As Byte = Queue.Synchronized(_frameQ).Dequeue()
@@ -56,24 +58,32 @@ Public Class FaceDetect
                         Dim ScanEnd As Integer = 0
                         Dim stp As Integer = 0
 
+                        ' A Bitmap built from a stream needs that stream open while it is used.
                         Dim m_memory As New MemoryStream(bytes)
-                        Dim bmp As New Bitmap(m_memory)
-                        m_memory.Close()
-
-                        Faces = FaceLocator.WrapDetectFaces(bmp)
-                        bmp.Dispose()
-                        If Faces <> 0 Then
-                            ' Each face raises its own event. The control keeps only the last
-                            ' rectangle.
-                            For i = 0 To Faces - 1
-                                Rect = FaceLocator.WrapGetFaceCordinates(i, Rect)
-                                RaiseEvent ObjectDetected(Rect)
-                            Next
-                        Else
-                            pr.Clear()
-                            ' An empty rectangle tells the control to stop drawing an outline.
-                            RaiseEvent ObjectDetected(New System.Drawing.Rectangle)
-                        End If
+                        Dim bmp As Bitmap = Nothing
+                        Try
+                            bmp = New Bitmap(m_memory)
+                            Faces = FaceLocator.WrapDetectFaces(bmp)
+                            If Faces <> 0 Then
+                                ' Each face raises its own event. The control keeps only the last
+                                ' rectangle.
+                                For i = 0 To Faces - 1
+                                    Rect = FaceLocator.WrapGetFaceCordinates(i, Rect)
+                                    RaiseEvent ObjectDetected(Rect)
+                                Next
+                            Else
+                                pr.Clear()
+                                ' An empty rectangle tells the control to stop drawing an outline.
+                                RaiseEvent ObjectDetected(New System.Drawing.Rectangle)
+                            End If
+                        Catch ex As Exception
+                            ' A frame that does not decode, a failed detection or a handler that
+                            ' throws (its control is gone) is logged, and the frame skipped.
+                            Trace.WriteLine(ex.Message & " " & ex.StackTrace)
+                        Finally
+                            If Not bmp Is Nothing Then bmp.Dispose()
+                            m_memory.Close()
+                        End Try
                     End If
                 End If
                 If Not brunning Then Exit While

@@ -49,8 +49,8 @@ Public Class ethCameraControl
     End Property
 
     ''' <summary>
-    ''' Only read by Connect and disconnect, so changing it while connected neither starts nor stops
-    ''' detection.
+    ''' Only read by Connect and Timer1, so changing it while connected neither starts nor stops
+    ''' detection; disconnect stops it either way.
     ''' </summary>
     Public Property FaceDetect() As Boolean
         Get
@@ -74,9 +74,7 @@ Public Class ethCameraControl
 
     Public Sub disconnect()
         mjpeg.Disconnect()
-        If _faceDetect = True Then
-            det.StopDetection()
-        End If
+        det.StopDetection()
     End Sub
     Dim _frame() As Byte
 

@@ -4,6 +4,8 @@ Partial Class ethCameraControl
     'UserControl overrides dispose to clean up the component list.
     Protected Overloads Overrides Sub Dispose(ByVal disposing As Boolean)
         If disposing Then
+            ' Stops the stream and detection threads, which would otherwise go on calling this control.
+            disconnect()
             If Not (components Is Nothing) Then
                 components.Dispose()
             End If

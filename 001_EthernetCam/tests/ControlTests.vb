@@ -1,5 +1,9 @@
 Imports System.Collections.Concurrent
 Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports System.Threading
 Imports Xunit
 
 ''' <summary>
@@ -64,6 +68,39 @@ Public Class ControlTests
     End Sub
 
     <Fact>
+    Public Sub ClosingTheForm_EndsTheStream()
+        Dim tcp As New TcpListener(IPAddress.Loopback, 0)
+        tcp.Start()
+        ' Streams until a write fails because the viewer has gone.
+        Dim viewerGone = Task.Run(Function()
+                                      Using client = tcp.AcceptTcpClient(), stream = client.GetStream()
+                                          stream.Read(New Byte(4095) {}, 0, 4096)
+                                          Dim head = Encoding.ASCII.GetBytes("HTTP/1.0 200 OK" & vbCrLf & "Content-Type: multipart/x-mixed-replace;boundary=frame" & vbCrLf & vbCrLf)
+                                          stream.Write(head, 0, head.Length)
+                                          Dim part = Encoding.ASCII.GetBytes("--frame" & vbCrLf & "Content-Type: image/jpeg" & vbCrLf & vbCrLf).Concat(File.ReadAllBytes(Camera.Plain(Color.Red, 32, 24))).ToArray()
+                                          Try
+                                              For i = 1 To 200
+                                                  stream.Write(part, 0, part.Length)
+                                                  Thread.Sleep(50)
+                                              Next
+                                          Catch ex As IOException
+                                              Return True
+                                          End Try
+                                          Return False
+                                      End Using
+                                  End Function)
+        Dim view = Show(320, 240)
+        view.URI = "http://127.0.0.1:" & CType(tcp.LocalEndpoint, IPEndPoint).Port & "/"
+        view.Connect()
+        Assert.True(Camera.WaitFor(Function() view.LastFrame IsNot Nothing))
+        view.FindForm().Close()
+        Assert.True(viewerGone.Wait(5000) AndAlso viewerGone.Result, "the stream goes on after the form has closed")
+        Thread.Sleep(1000)
+        Assert.False(tcp.Pending(), "the control connects again after the form has closed")
+        tcp.Stop()
+    End Sub
+
+    <Fact>
     Public Sub LastFrame_IsNothingBeforeTheFirstFrame_ThenTheControlAsDrawn()
         Using cam As New Camera(Camera.Plain(Color.Red, 64, 48))
             Dim view = Show(200, 150)
@@ -109,6 +146,8 @@ Public Class ControlTests
         detector.StartDetection()
         Try
             Dim rect As Rectangle
+            ' A frame that does not decode is skipped.
+            detector.AddFrame(New Byte() {1, 2, 3})
             detector.AddFrame(File.ReadAllBytes(Camera.FacePhoto))
             Assert.True(found.TryTake(rect, 20000))
             Assert.False(rect.IsEmpty)

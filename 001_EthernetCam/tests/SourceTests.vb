@@ -135,6 +135,7 @@ Public Class SourceTests
             source.Disconnect()
             While counts.TryTake(count)
             End While
+            source.URI = cam.URI
             source.Connect()
             Try
                 Assert.True(counts.TryTake(count, 5000), "no frame after connecting again")
