@@ -120,17 +120,23 @@ Public Class ethCameraControl
             Dim rect As New Rectangle(0, 0, Me.Width, Me.Height)
             ' A Bitmap built from a stream needs that stream open while it is used, so m_memory is
             ' closed only after drawing.
-            Dim TheBitMap As New Bitmap(m_memory)
-            ' FaceRect is in camera pixels. Drawing it on the frame before scaling keeps the
-            ' outline on the face. A zero-size rectangle means no face.
-            If Not (FaceRect.Height = 0) And Not (FaceRect.Width = 0) Then
-                Dim g As Graphics = Graphics.FromImage(TheBitMap)
-                g.DrawRectangle(Pens.Aqua, FaceRect)
-                g.Dispose()
-            End If
-            grp.DrawImage(TheBitMap, rect)
+            Dim TheBitMap As Bitmap = Nothing
+            Try
+                TheBitMap = New Bitmap(m_memory)
+                ' FaceRect is in camera pixels. Drawing it on the frame before scaling keeps the
+                ' outline on the face. A zero-size rectangle means no face.
+                If Not (FaceRect.Height = 0) And Not (FaceRect.Width = 0) Then
+                    Dim g As Graphics = Graphics.FromImage(TheBitMap)
+                    g.DrawRectangle(Pens.Aqua, FaceRect)
+                    g.Dispose()
+                End If
+                grp.DrawImage(TheBitMap, rect)
+            Catch ex As Exception
+                ' A frame that does not decode is not drawn, and the next one still is.
+                Trace.WriteLine(ex.Message & " " & ex.StackTrace)
+            End Try
             m_memory.Close()
-            TheBitMap.Dispose()
+            If Not TheBitMap Is Nothing Then TheBitMap.Dispose()
         Else
             MyBase.OnPaint(e)
         End If

@@ -49,7 +49,10 @@ Public Class ControlTests
 
     <Fact>
     Public Sub LiveView_PaintsTheFramesStretchedToTheControl_UntilDisconnected()
-        Using cam As New Camera(Camera.Plain(Color.Red, 32, 24), Camera.Plain(Color.Blue, 32, 24))
+        ' Between the red and the blue frame comes one that does not decode.
+        Dim broken = Path.GetTempFileName()
+        File.WriteAllText(broken, "not a picture")
+        Using cam As New Camera(Camera.Plain(Color.Red, 32, 24), broken, Camera.Plain(Color.Blue, 32, 24))
             Dim view = Show(320, 240)
             Try
                 view.URI = cam.URI
