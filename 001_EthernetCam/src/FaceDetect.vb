@@ -41,8 +41,6 @@ Public Class FaceDetect
     Private Sub wrkDetectFace()
 
         Dim Rect As New System.Drawing.Rectangle(0, 0, 0, 0)
-        Dim PreviousRect As New System.Drawing.Rectangle(0, 0, 0, 0)
-        Dim pr As New ArrayList
         If Not FaceLocator Is Nothing Then
             While brunning And worker Is Threading.Thread.CurrentThread
                 Dim Count As Integer = Queue.Synchronized(_frameQ).Count
@@ -54,9 +52,6 @@ Public Class FaceDetect
                     If Not bytes Is Nothing Then
                         Dim Faces As Integer = 0
                         Dim i As Integer = 0
-                        Dim ScanStart As Integer = 0
-                        Dim ScanEnd As Integer = 0
-                        Dim stp As Integer = 0
 
                         ' A Bitmap built from a stream needs that stream open while it is used.
                         Dim m_memory As New MemoryStream(bytes)
@@ -72,7 +67,6 @@ Public Class FaceDetect
                                     RaiseEvent ObjectDetected(Rect)
                                 Next
                             Else
-                                pr.Clear()
                                 ' An empty rectangle tells the control to stop drawing an outline.
                                 RaiseEvent ObjectDetected(New System.Drawing.Rectangle)
                             End If

@@ -137,12 +137,12 @@ Public Class MJPEGSource
         Dim received As Int32
         Dim boundary() As Byte
         Dim boundaryLen As Int32
-        Dim boundaryFound As Boolean
+        Dim needMoreData As Boolean
         Dim EndOfHeaders As Byte()
         Dim EndOfLine As Byte()
         Dim l_ms As MemoryStream
-        Dim EndHeaderLen As Int32
-        Dim NewLineLen As Integer
+        Dim NewLineLen As Int32
+        Dim EndHeaderLen As Integer
         Dim cnt As Int32
         Dim Start As Integer
         Dim Read As Int32
@@ -160,19 +160,19 @@ Public Class MJPEGSource
             Dim stream As Stream = Nothing
             EndOfHeaders = Nothing
             EndOfLine = Nothing
-            NewLineLen = 0
+            EndHeaderLen = 0
             received = 0
             boundaryLen = 0
             cnt = 0
             searchpos = 0
-            EndHeaderLen = 0
+            NewLineLen = 0
             Start = 1
             Read = 0
             lFramestart = 0
             lFrameEnd = 0
             contentType = ""
             enc = New System.Text.ASCIIEncoding()
-            boundaryFound = False
+            needMoreData = False
             Try
                 Try
                     hwr = DirectCast(HttpWebRequest.Create(Me._uri), HttpWebRequest)
@@ -218,7 +218,7 @@ Public Class MJPEGSource
                             Me._bytes = Read
                         End Try
 
-                        boundaryFound = False
+                        needMoreData = False
 
                         ' Only the first boundary of a connection decides the line ending. LF
                         ' right after it selects LF-only, anything else selects CRLF.
@@ -230,38 +230,38 @@ Public Class MJPEGSource
                                 received = boundaryLen - 1
                                 'ReTarget to last found boundary Searchpos
                                 searchpos = cnt - received
-                                'Set tell while that a boundary was not searched
-                                boundaryFound = True
+                                'Tells the loop to read more before searching again
+                                needMoreData = True
                             End If
 
-                            If boundaryFound = False Then
+                            If needMoreData = False Then
                                 ' if boundary found check for headers
                                 received = cnt - searchpos
                                 If received < 2 Then
                                     'If (cnt - searchpos) IsNot > 2 then 2 bytes are undefined.
-                                    boundaryFound = True
+                                    needMoreData = True
                                 End If
-                                If boundaryFound = False Then
+                                If needMoreData = False Then
                                     If buf(searchpos + boundaryLen) = 10 Then
-                                        NewLineLen = 2
+                                        EndHeaderLen = 2
                                         EndOfHeaders = New Byte(1) {10, 10}
-                                        EndHeaderLen = 1
+                                        NewLineLen = 1
                                         EndOfLine = New Byte(0) {10}
                                     Else
                                         'Only 13 10 13 10 accepted as end of header for sync
-                                        NewLineLen = 4
+                                        EndHeaderLen = 4
                                         EndOfHeaders = New Byte(3) {13, 10, 13, 10}
-                                        EndHeaderLen = 2
+                                        NewLineLen = 2
                                         EndOfLine = New Byte(1) {13, 10}
                                     End If
                                     ' Skips the boundary and its line ending so the blank-line
                                     ' search starts at the part headers.
-                                    searchpos += boundaryLen + EndHeaderLen
+                                    searchpos += boundaryLen + NewLineLen
                                     received = cnt - searchpos
                                 End If
                             End If
                         End If
-                        If boundaryFound Then Continue While
+                        If needMoreData Then Continue While
 
                         ' Start 1 looks for the blank line that ends the part headers. Start 2
                         ' looks for the boundary that ends the frame data.
@@ -270,13 +270,13 @@ FindHeaders:
                             'Find End of headers
                             lFramestart = FindAry(buf, EndOfHeaders, searchpos, received)
                             If lFramestart <> -1 Then
-                                lFramestart += NewLineLen
+                                lFramestart += EndHeaderLen
                                 searchpos = lFramestart
                                 received = cnt - searchpos
                                 Start = 2
                             Else
                                 'Save last EndOfHeaders Length -1
-                                received = NewLineLen - 1
+                                received = EndHeaderLen - 1
                                 'ReTarget to last found End of Headers Searchpos
                                 searchpos = cnt - received
                             End If
@@ -318,7 +318,7 @@ FindHeaders:
                             End If
                         End While
                         ' After a frame the rest of this read may hold the next part whole.
-                        If Start = 1 And received >= NewLineLen Then GoTo FindHeaders
+                        If Start = 1 And received >= EndHeaderLen Then GoTo FindHeaders
                     End While
                 Catch ex As WebException
                     Trace.WriteLine(ex.Message & " " & ex.StackTrace)

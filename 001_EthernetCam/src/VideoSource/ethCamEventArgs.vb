@@ -2,17 +2,17 @@ Namespace VideoSource
 Public Class ethCamEventArgs
     Inherits System.EventArgs
 
-    Private _ms() As Byte
+    Private _picture() As Byte
 
     Public Sub New(ByVal bytes() As Byte)
         MyBase.new()
         ' MJPEGSource passes a fresh array for each frame, so later reads never overwrite it.
-        _ms = bytes
+        _picture = bytes
     End Sub
 
     Public ReadOnly Property Picture() As Byte()
         Get
-            Return _ms
+            Return _picture
         End Get
     End Property
 
