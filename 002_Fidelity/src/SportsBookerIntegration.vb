@@ -255,16 +255,16 @@ Public Class SportsBookerIntegration
             ' Only the logged copy is masked. The request below still carries the password.
             Logger.LogEvent(MaskPasswords(sPostData))
 
-            Dim n As New Net.WebClient()
-            n.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
+            Dim client As New Net.WebClient()
+            client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
             sba.MessageFunction("Resulting Request Headers: ")
-            sba.MessageFunction(n.Headers.ToString)
+            sba.MessageFunction(client.Headers.ToString)
 
             Dim sUri As String = sba.SportsBookerURI
 
             sba.MessageFunction(String.Format("Uploading to {0} - {1} bytes...", sUri & "?" & MaskPasswords(sPostData), sPostData.Length))
             ' DownloadString issues a GET, so every field travels in the query string built above.
-            Dim response As String = n.DownloadString(sUri & "?" & sPostData)
+            Dim response As String = client.DownloadString(sUri & "?" & sPostData)
             sba.MessageFunction(String.Format("\n{1} Bytes in Response received was {0}", response, response.Length))
 
             ' Replaces any earlier list in sba. A non-empty result stops the call before any
@@ -325,15 +325,15 @@ Public Class SportsBookerIntegration
 
             Logger.LogEvent(MaskPasswords(sPostData))
 
-            Dim n As New Net.WebClient()
-            n.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
+            Dim client As New Net.WebClient()
+            client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
             sba.MessageFunction("Resulting Request Headers: ")
-            sba.MessageFunction(n.Headers.ToString)
+            sba.MessageFunction(client.Headers.ToString)
 
             Dim sUri As String = sba.SportsBookerURI
 
             sba.MessageFunction(String.Format("Uploading to {0} - {1} bytes...", sUri & "?" & MaskPasswords(sPostData), sPostData.Length))
-            Dim response As String = n.DownloadString(sUri & "?" & sPostData)
+            Dim response As String = client.DownloadString(sUri & "?" & sPostData)
             sba.MessageFunction(String.Format("\n{1} Bytes in Response received was {0}", response, response.Length))
 
             sba.anyErrors = GetErrors(response)
@@ -384,15 +384,15 @@ Public Class SportsBookerIntegration
 
             Logger.LogEvent(MaskPasswords(sPostData))
 
-            Dim n As New Net.WebClient()
-            n.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
+            Dim client As New Net.WebClient()
+            client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
             sba.MessageFunction("Resulting Request Headers: ")
-            sba.MessageFunction(n.Headers.ToString)
+            sba.MessageFunction(client.Headers.ToString)
 
             Dim sUri As String = sba.SportsBookerURI
 
             sba.MessageFunction(String.Format("Uploading to {0} - {1} bytes...", sUri & "?" & MaskPasswords(sPostData), sPostData.Length))
-            Dim response As String = n.DownloadString(sUri & "?" & sPostData)
+            Dim response As String = client.DownloadString(sUri & "?" & sPostData)
             sba.MessageFunction(String.Format("\n{1} Bytes in Response received was {0}", response, response.Length))
 
             sba.anyErrors = GetErrors(response)
@@ -435,15 +435,15 @@ Public Class SportsBookerIntegration
                                       bookingId, attendance, Uri.EscapeDataString(note), Uri.EscapeDataString(simpleResponse))
             Logger.LogEvent(MaskPasswords(sPostData))
 
-            Dim n As New Net.WebClient()
-            n.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
+            Dim client As New Net.WebClient()
+            client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
             sba.MessageFunction("Resulting Request Headers: ")
-            sba.MessageFunction(n.Headers.ToString)
+            sba.MessageFunction(client.Headers.ToString)
 
             Dim sUri As String = sba.SportsBookerURI
 
             sba.MessageFunction(String.Format("Uploading to {0} - {1} bytes...", sUri & "?" & MaskPasswords(sPostData), sPostData.Length))
-            Dim response As String = n.DownloadString(sUri & "?" & sPostData)
+            Dim response As String = client.DownloadString(sUri & "?" & sPostData)
             sba.MessageFunction(String.Format("\n{1} Bytes in Response received was {0}", response, response.Length))
 
             sba.anyErrors = GetErrors(response)
@@ -485,15 +485,15 @@ Public Class SportsBookerIntegration
 
             Logger.LogEvent(MaskPasswords(sPostData))
 
-            Dim n As New Net.WebClient()
-            n.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
+            Dim client As New Net.WebClient()
+            client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
             sba.MessageFunction("Resulting Request Headers: ")
-            sba.MessageFunction(n.Headers.ToString)
+            sba.MessageFunction(client.Headers.ToString)
 
             Dim sUri As String = sba.SportsBookerURI
 
             sba.MessageFunction(String.Format("Uploading to {0} - {1} bytes...", sUri & "?" & MaskPasswords(sPostData), sPostData.Length))
-            Dim response As String = n.DownloadString(sUri & "?" & sPostData)
+            Dim response As String = client.DownloadString(sUri & "?" & sPostData)
             sba.MessageFunction(String.Format("\n{1} Bytes in Response received was {0}", response, response.Length))
 
             sba.anyErrors = GetErrors(response)
@@ -529,15 +529,15 @@ Public Class SportsBookerIntegration
 
             Logger.LogEvent(MaskPasswords(sPostData))
 
-            Dim n As New Net.WebClient()
-            n.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
+            Dim client As New Net.WebClient()
+            client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
             sba.MessageFunction("Resulting Request Headers: ")
-            sba.MessageFunction(n.Headers.ToString)
+            sba.MessageFunction(client.Headers.ToString)
 
             Dim sUri As String = sba.SportsBookerURI
 
             sba.MessageFunction(String.Format("Uploading to {0} - {1} bytes...", sUri & "?" & MaskPasswords(sPostData), sPostData.Length))
-            Dim response As String = n.DownloadString(sUri & "?" & sPostData)
+            Dim response As String = client.DownloadString(sUri & "?" & sPostData)
             sba.MessageFunction(String.Format("\n{1} Bytes in Response received was {0}", response, response.Length))
 
             sba.anyErrors = GetErrors(response)
@@ -586,15 +586,15 @@ Public Class SportsBookerIntegration
 
             Logger.LogEvent(MaskPasswords(sPostData))
 
-            Dim n As New Net.WebClient()
-            n.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
+            Dim client As New Net.WebClient()
+            client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
             sba.MessageFunction("Resulting Request Headers: ")
-            sba.MessageFunction(n.Headers.ToString)
+            sba.MessageFunction(client.Headers.ToString)
 
             Dim sUri As String = sba.SportsBookerURI
 
             sba.MessageFunction(String.Format("Uploading to {0} - {1} bytes...", sUri & "?" & MaskPasswords(sPostData), sPostData.Length))
-            Dim response As String = n.DownloadString(sUri & "?" & sPostData)
+            Dim response As String = client.DownloadString(sUri & "?" & sPostData)
             sba.MessageFunction(String.Format("\n{1} Bytes in Response received was {0}", response, response.Length))
 
             sba.anyErrors = GetErrors(response)
@@ -643,15 +643,15 @@ Public Class SportsBookerIntegration
 
             Logger.LogEvent(MaskPasswords(sPostData))
 
-            Dim n As New Net.WebClient()
-            n.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
+            Dim client As New Net.WebClient()
+            client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
             sba.MessageFunction("Resulting Request Headers: ")
-            sba.MessageFunction(n.Headers.ToString)
+            sba.MessageFunction(client.Headers.ToString)
 
             Dim sUri As String = sba.SportsBookerURI
 
             sba.MessageFunction(String.Format("Uploading to {0} - {1} bytes...", sUri & "?" & MaskPasswords(sPostData), sPostData.Length))
-            Dim response As String = n.DownloadString(sUri & "?" & sPostData)
+            Dim response As String = client.DownloadString(sUri & "?" & sPostData)
             sba.MessageFunction(String.Format("\n{1} Bytes in Response received was {0}", response, response.Length))
 
             sba.anyErrors = GetErrors(response)
@@ -711,16 +711,16 @@ Public Class SportsBookerIntegration
                                       Uri.EscapeDataString(vouchercode), Uri.EscapeDataString(voucherSecurityCode))
             Logger.LogEvent(MaskPasswords(sPostData))
 
-            Dim n As New Net.WebClient()
-            n.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
+            Dim client As New Net.WebClient()
+            client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
             sba.MessageFunction("Resulting Request Headers: ")
-            sba.MessageFunction(n.Headers.ToString)
+            sba.MessageFunction(client.Headers.ToString)
 
             Dim sUri As String = sba.SportsBookerURI
 
             sba.MessageFunction(String.Format("Uploading to {0} - {1} bytes...", sUri & "?" & MaskPasswords(sPostData), sPostData.Length))
             Console.WriteLine(sUri & "?" & MaskPasswords(sPostData))
-            Dim response As String = n.DownloadString(sUri & "?" & sPostData)
+            Dim response As String = client.DownloadString(sUri & "?" & sPostData)
             sba.MessageFunction(String.Format("\n{1} Bytes in Response received was {0}", response, response.Length))
 
             sba.anyErrors = GetErrors(response)
@@ -762,15 +762,15 @@ Public Class SportsBookerIntegration
 
             Logger.LogEvent(MaskPasswords(sPostData))
 
-            Dim n As New Net.WebClient()
-            n.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
+            Dim client As New Net.WebClient()
+            client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
             sba.MessageFunction("Resulting Request Headers: ")
-            sba.MessageFunction(n.Headers.ToString)
+            sba.MessageFunction(client.Headers.ToString)
 
             Dim sUri As String = sba.SportsBookerURI
 
             sba.MessageFunction(String.Format("Uploading to {0} - {1} bytes...", sUri & "?" & MaskPasswords(sPostData), sPostData.Length))
-            Dim response As String = n.DownloadString(sUri & "?" & sPostData)
+            Dim response As String = client.DownloadString(sUri & "?" & sPostData)
             sba.MessageFunction(String.Format("\n{1} Bytes in Response received was {0}", response, response.Length))
 
             sba.anyErrors = GetErrors(response)
@@ -816,15 +816,15 @@ Public Class SportsBookerIntegration
 
             Logger.LogEvent(MaskPasswords(sPostData))
 
-            Dim n As New Net.WebClient()
-            n.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
+            Dim client As New Net.WebClient()
+            client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
             sba.MessageFunction("Resulting Request Headers: ")
-            sba.MessageFunction(n.Headers.ToString)
+            sba.MessageFunction(client.Headers.ToString)
 
             Dim sUri As String = sba.SportsBookerURI
 
             sba.MessageFunction(String.Format("Uploading to {0} - {1} bytes...", sUri & "?" & MaskPasswords(sPostData), sPostData.Length))
-            Dim response As String = n.DownloadString(sUri & "?" & sPostData)
+            Dim response As String = client.DownloadString(sUri & "?" & sPostData)
             sba.MessageFunction(String.Format("\n{1} Bytes in Response received was {0}", response, response.Length))
 
             sba.anyErrors = GetErrors(response)
@@ -1259,15 +1259,15 @@ Public Class SportsBookerIntegration
                                       myUser.PostData)
             Logger.LogEvent(MaskPasswords(sPostData))
 
-            Dim n As New Net.WebClient()
-            n.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
+            Dim client As New Net.WebClient()
+            client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
             sba.MessageFunction("Resulting Request Headers: ")
-            sba.MessageFunction(n.Headers.ToString)
+            sba.MessageFunction(client.Headers.ToString)
 
             Dim sUri As String = sba.SportsBookerURI
 
             sba.MessageFunction(String.Format("Uploading to {0} - {1} bytes...", sUri & "?" & MaskPasswords(sPostData), sPostData.Length))
-            Dim response As String = n.DownloadString(sUri & "?" & sPostData)
+            Dim response As String = client.DownloadString(sUri & "?" & sPostData)
             sba.MessageFunction(String.Format("\n{1} Bytes in Response received was {0}", response, response.Length))
 
             sba.anyErrors = GetErrors(response)
@@ -1304,15 +1304,15 @@ Public Class SportsBookerIntegration
                                       myUser.PostData & "&userId=" & myUser.Id)
             Logger.LogEvent(MaskPasswords(sPostData))
 
-            Dim n As New Net.WebClient()
-            n.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
+            Dim client As New Net.WebClient()
+            client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
             sba.MessageFunction("Resulting Request Headers: ")
-            sba.MessageFunction(n.Headers.ToString)
+            sba.MessageFunction(client.Headers.ToString)
 
             Dim sUri As String = sba.SportsBookerURI
 
             sba.MessageFunction(String.Format("Uploading to {0} - {1} bytes...", sUri & "?" & MaskPasswords(sPostData), sPostData.Length))
-            Dim response As String = n.DownloadString(sUri & "?" & sPostData)
+            Dim response As String = client.DownloadString(sUri & "?" & sPostData)
             sba.MessageFunction(String.Format("\n{1} Bytes in Response received was {0}", response, response.Length))
             Logger.Log(response)
 
@@ -1353,15 +1353,15 @@ Public Class SportsBookerIntegration
 
             Logger.LogEvent(MaskPasswords(sPostData))
 
-            Dim n As New Net.WebClient()
-            n.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
+            Dim client As New Net.WebClient()
+            client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
             sba.MessageFunction("Resulting Request Headers: ")
-            sba.MessageFunction(n.Headers.ToString)
+            sba.MessageFunction(client.Headers.ToString)
 
             Dim sUri As String = sba.SportsBookerURI
 
             sba.MessageFunction(String.Format("Uploading to {0} - {1} bytes...", sUri & "?" & MaskPasswords(sPostData), sPostData.Length))
-            Dim response As String = n.DownloadString(sUri & "?" & sPostData)
+            Dim response As String = client.DownloadString(sUri & "?" & sPostData)
             sba.MessageFunction(String.Format("\n{1} Bytes in Response received was {0}", response, response.Length))
 
             sba.anyErrors = GetErrors(response)
@@ -1397,15 +1397,15 @@ Public Class SportsBookerIntegration
 
             Logger.LogEvent(MaskPasswords(sPostData))
 
-            Dim n As New Net.WebClient()
-            n.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
+            Dim client As New Net.WebClient()
+            client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
             sba.MessageFunction("Resulting Request Headers: ")
-            sba.MessageFunction(n.Headers.ToString)
+            sba.MessageFunction(client.Headers.ToString)
 
             Dim sUri As String = sba.SportsBookerURI
 
             sba.MessageFunction(String.Format("Uploading to {0} - {1} bytes...", sUri & "?" & MaskPasswords(sPostData), sPostData.Length))
-            Dim response As String = n.DownloadString(sUri & "?" & sPostData)
+            Dim response As String = client.DownloadString(sUri & "?" & sPostData)
             sba.MessageFunction(String.Format("\n{1} Bytes in Response received was {0}", response, response.Length))
 
             sba.anyErrors = GetErrors(response)
@@ -1450,16 +1450,16 @@ Public Class SportsBookerIntegration
 
             Logger.LogEvent(MaskPasswords(sPostData))
 
-            Dim n As New Net.WebClient()
-            n.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
+            Dim client As New Net.WebClient()
+            client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
             sba.MessageFunction("Resulting Request Headers: ")
-            sba.MessageFunction(n.Headers.ToString)
+            sba.MessageFunction(client.Headers.ToString)
 
             Dim sUri As String = sba.SportsBookerURI
 
             sba.MessageFunction(String.Format("Uploading to {0} - {1} bytes...", sUri & "?" & MaskPasswords(sPostData), sPostData.Length))
             Dim sUpload As String = sUri & "?" & sPostData
-            sResponse = n.DownloadString(sUpload)
+            sResponse = client.DownloadString(sUpload)
             sba.MessageFunction(String.Format("\n{1} Bytes in Response received was {0}", sResponse, sResponse.Length))
             Logger.LogEvent(sResponse)
 
@@ -1498,15 +1498,15 @@ Public Class SportsBookerIntegration
 
             Logger.LogEvent(MaskPasswords(sPostData))
 
-            Dim n As New Net.WebClient()
-            n.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
+            Dim client As New Net.WebClient()
+            client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
             sba.MessageFunction("Resulting Request Headers: ")
-            sba.MessageFunction(n.Headers.ToString)
+            sba.MessageFunction(client.Headers.ToString)
 
             Dim sUri As String = sba.SportsBookerURI
 
             sba.MessageFunction(String.Format("Uploading to {0} - {1} bytes...", sUri & "?" & MaskPasswords(sPostData), sPostData.Length))
-            sResponse = n.DownloadString(sUri & "?" & sPostData)
+            sResponse = client.DownloadString(sUri & "?" & sPostData)
             sba.MessageFunction(String.Format("\n{1} Bytes in Response received was {0}", sResponse, sResponse.Length))
 
             sba.anyErrors = GetErrors(sResponse)
@@ -1563,13 +1563,13 @@ Public Class SportsBookerIntegration
 
             Logger.LogEvent(MaskPasswords(sPostData))
 
-            Dim n As New Net.WebClient()
-            n.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
+            Dim client As New Net.WebClient()
+            client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
             sba.MessageFunction("Resulting Request Headers: ")
-            sba.MessageFunction(n.Headers.ToString)
+            sba.MessageFunction(client.Headers.ToString)
 
             Logger.LogEvent("Resulting Request Headers: ")
-            Logger.LogEvent(n.Headers.ToString)
+            Logger.LogEvent(client.Headers.ToString)
 
             Dim sUri As String = sba.SportsBookerURI
 
@@ -1579,7 +1579,7 @@ Public Class SportsBookerIntegration
             Dim responsebytes As Byte()
             ' UploadValues posts myParams as a url-encoded form body and escapes each value
             ' itself.
-            responsebytes = n.UploadValues(sba.SportsBookerURI, myParams)
+            responsebytes = client.UploadValues(sba.SportsBookerURI, myParams)
 
             ' Decoded as ASCII, so any byte above 127 in the reply becomes '?'.
             Dim responsebody As String = System.Text.Encoding.ASCII.GetString(responsebytes)
@@ -1993,12 +1993,12 @@ Public Class SportsBookerIntegration
                     ' Lookup order: the element name, then type name + element name (Id on an
                     ' Instructor gives InstructorId), then the element name minus a leading type
                     ' name (ActivityName on an Activity gives Name).
-                    Dim objClass As PropertyInfo = o.GetType.GetProperty(propertyName)
-                    If objClass Is Nothing = True Then
+                    Dim objProperty As PropertyInfo = o.GetType.GetProperty(propertyName)
+                    If objProperty Is Nothing = True Then
                         Dim s As String = o.GetType.Name.ToString & propertyName
                         Logger.Log("2nd property name check " & s)
-                        objClass = o.GetType.GetProperty(s)
-                        If objClass Is Nothing = False Then
+                        objProperty = o.GetType.GetProperty(s)
+                        If objProperty Is Nothing = False Then
                             Logger.Log("2nd property name check OK " & s)
                             propertyName = s
                         Else
@@ -2011,8 +2011,8 @@ Public Class SportsBookerIntegration
                                 t = propertyName.Substring(o.GetType.Name.ToString.Length, t.Length - o.GetType.Name.ToString.Length)
                             End If
                             Logger.Log("3rd property name check " & t)
-                            objClass = o.GetType.GetProperty(t)
-                            If objClass Is Nothing = False Then
+                            objProperty = o.GetType.GetProperty(t)
+                            If objProperty Is Nothing = False Then
                                 Logger.Log("3rd property name check OK " & t)
                                 propertyName = t
                             Else
@@ -2021,10 +2021,10 @@ Public Class SportsBookerIntegration
                         End If
                     End If
 
-                    If objClass Is Nothing = False Then
+                    If objProperty Is Nothing = False Then
                         Logger.Log("Property Item match for " & propertyName & "=" & oItem.InnerText)
 
-                        If objClass.CanWrite = True Then
+                        If objProperty.CanWrite = True Then
 
                             Try
                                 ' Dispatch is on the property type's full name. Members below are
@@ -2032,7 +2032,7 @@ Public Class SportsBookerIntegration
                                 ' Off. A member the runtime type lacks throws into the inner
                                 ' catch. Lists are appended to and only created when Nothing, so
                                 ' existing entries are kept. Nested single objects are replaced.
-                                Select Case objClass.PropertyType.ToString
+                                Select Case objProperty.PropertyType.ToString
                                     Case GetType(List(Of Booking)).ToString
                                         If o.Bookings Is Nothing = True Then
                                             o.Bookings = New List(Of Booking)
@@ -2103,7 +2103,7 @@ Public Class SportsBookerIntegration
                                     Case GetType(User).ToString
                                         ' Any User-typed property other than Opponent is written
                                         ' to o.User.
-                                        If objClass.Name = "Opponent" Then
+                                        If objProperty.Name = "Opponent" Then
                                             o.Opponent = New User
                                             SetPropertiesFromXML(oItem, o.Opponent)
                                         Else
@@ -2128,30 +2128,30 @@ Public Class SportsBookerIntegration
                                     ' value.
                                     Case GetType(Double).ToString
                                         If IsNumeric(oItem.InnerText) = True Then
-                                            objClass.SetValue(o, Convert.ToDouble(oItem.InnerText), Nothing)
+                                            objProperty.SetValue(o, Convert.ToDouble(oItem.InnerText), Nothing)
                                         End If
                                     ' IsNumeric accepts 1.5, but Convert.ToInt32 rejects it. The
                                     ' catch below logs that, and the property keeps its value.
                                     Case GetType(Integer).ToString
                                         If IsNumeric(oItem.InnerText) = True Then
-                                            objClass.SetValue(o, Convert.ToInt32(oItem.InnerText), Nothing)
+                                            objProperty.SetValue(o, Convert.ToInt32(oItem.InnerText), Nothing)
                                         End If
                                     Case GetType(Boolean).ToString
                                         If IsNumeric(oItem.InnerText) = True Then
                                             ' CBool turns "0" into False and any other number into
                                             ' True.
-                                            objClass.SetValue(o, CBool(oItem.InnerText), Nothing)
+                                            objProperty.SetValue(o, CBool(oItem.InnerText), Nothing)
                                         End If
                                     Case GetType(DateTime).ToString
                                         If IsDate(oItem.InnerText) = True Then
                                             ' DateTime.Parse follows the current culture, so day
                                             ' and month order depend on it.
-                                            objClass.SetValue(o, DateTime.Parse(oItem.InnerText), Nothing)
+                                            objProperty.SetValue(o, DateTime.Parse(oItem.InnerText), Nothing)
                                         End If
                                     Case Else
                                         ' Raw text fits String and Object properties. SetValue
                                         ' throws for any other type, and the catch below logs it.
-                                        objClass.SetValue(o, oItem.InnerText, Nothing)
+                                        objProperty.SetValue(o, oItem.InnerText, Nothing)
                                 End Select
                             Catch ex As Exception
                                 Logger.Log("Exception setting property " & ex.Message)
