@@ -579,8 +579,8 @@ Public Class SportsBookerIntegration
                                       Uri.EscapeDataString(sba.Password),
                                       Uri.EscapeDataString(CStr(userId)), Uri.EscapeDataString(userEmail), Uri.EscapeDataString(userMembershipNumber),
                                       Uri.EscapeDataString(CStr(orderId)), Uri.EscapeDataString(operatorName),
-                                      Uri.EscapeDataString(String.Join("|", paymentMethodId.ToArray())),
-                                      Uri.EscapeDataString(String.Join("|", paymentValue.ToArray())),
+                                      Uri.EscapeDataString(String.Join(char_seperator, paymentMethodId.ToArray())),
+                                      Uri.EscapeDataString(String.Join(char_seperator, paymentValue.ToArray())),
                                       Uri.EscapeDataString(bookingReference), Uri.EscapeDataString(transactionDescription),
                                       Uri.EscapeDataString(simpleResponse))
 
@@ -701,12 +701,12 @@ Public Class SportsBookerIntegration
                                       Uri.EscapeDataString(CStr(orderId)), Uri.EscapeDataString(areaActivitySessionId),
                                       IIf(consecutiveOccurences > 0, Uri.EscapeDataString(CStr(consecutiveOccurences)), String.Empty),
                                       Uri.EscapeDataString(CStr(Quantity)),
-                                      Uri.EscapeDataString(String.Join("|", groupMemberNames.ToArray())),
-                                      String.Join("|", priceBandIds.ToArray()),
+                                      Uri.EscapeDataString(String.Join(char_seperator, groupMemberNames.ToArray())),
+                                      String.Join(char_seperator, priceBandIds.ToArray()),
                                       Uri.EscapeDataString(CStr(opponentId)), Uri.EscapeDataString(opponentEmail), Uri.EscapeDataString(opponentMembershipNumber),
                                       Uri.EscapeDataString(guestName), Uri.EscapeDataString(guestEmail), Uri.EscapeDataString(bookingNote),
-                                      Uri.EscapeDataString(String.Join("|", productId.ToArray())),
-                                      Uri.EscapeDataString(String.Join("|", productQuantity.ToArray())),
+                                      Uri.EscapeDataString(String.Join(char_seperator, productId.ToArray())),
+                                      Uri.EscapeDataString(String.Join(char_seperator, productQuantity.ToArray())),
                                       Uri.EscapeDataString(CStr(costOverride)), Uri.EscapeDataString(costOverrideNote),
                                       Uri.EscapeDataString(vouchercode), Uri.EscapeDataString(voucherSecurityCode))
             Logger.LogEvent(MaskPasswords(sPostData))
@@ -1230,7 +1230,7 @@ Public Class SportsBookerIntegration
                 oNotIncluded.Add("UserLevel")
                 oNotIncluded.Add("PriceBand")
                 oNotIncluded.Add("Membership")
-                Return Fidelity.SportsBookerIntegration.ConvertObjectToPostData(Me, "user", oNotIncluded)
+                Return ConvertObjectToPostData(Me, "user", oNotIncluded)
             End Get
         End Property
 
@@ -1458,8 +1458,7 @@ Public Class SportsBookerIntegration
             Dim sUri As String = sba.SportsBookerURI
 
             sba.MessageFunction(String.Format("Uploading to {0} - {1} bytes...", sUri & "?" & MaskPasswords(sPostData), sPostData.Length))
-            Dim sUpload As String = sUri & "?" & sPostData
-            sResponse = client.DownloadString(sUpload)
+            sResponse = client.DownloadString(sUri & "?" & sPostData)
             sba.MessageFunction(String.Format("\n{1} Bytes in Response received was {0}", sResponse, sResponse.Length))
             Logger.LogEvent(sResponse)
 
@@ -1574,7 +1573,7 @@ Public Class SportsBookerIntegration
             Dim sUri As String = sba.SportsBookerURI
 
             sba.MessageFunction(String.Format("Uploading to {0} - {1} bytes...", sUri & "?" & MaskPasswords(sPostData), sPostData.Length))
-            Logger.LogEvent((String.Format("Uploading to {0} - {1} bytes...", sUri & "?" & MaskPasswords(sPostData), sPostData.Length)))
+            Logger.LogEvent(String.Format("Uploading to {0} - {1} bytes...", sUri & "?" & MaskPasswords(sPostData), sPostData.Length))
 
             Dim responsebytes As Byte()
             ' UploadValues posts myParams as a url-encoded form body and escapes each value
@@ -1641,14 +1640,13 @@ Public Class SportsBookerIntegration
                 Else
                     Dim bIgnore As Boolean = False
                     If Ignore Is Nothing = False Then
-                        If Ignore.Contains(pinfo.Name.ToString) Then
+                        If Ignore.Contains(pinfo.Name) Then
                             bIgnore = True
                         End If
                     End If
                     If bIgnore = False Then
                         If pinfo.CanRead Then
 
-                            newObject = Nothing
                             ' Runs every getter, including computed ones such as
                             ' User.MembershipId. An exception there aborts the whole conversion.
                             newObject = o.GetType().InvokeMember(pinfo.Name, BindingFlags.GetProperty, Nothing, o, Nothing)
@@ -1980,7 +1978,7 @@ Public Class SportsBookerIntegration
             For Each oItem As XmlNode In xmlData.ChildNodes
                 Dim bIgnore As Boolean = False
                 If Ignore Is Nothing = False Then
-                    If Ignore.Contains(oItem.Name.ToString) Then
+                    If Ignore.Contains(oItem.Name) Then
                         bIgnore = True
                     End If
                 End If
@@ -1995,7 +1993,7 @@ Public Class SportsBookerIntegration
                     ' name (ActivityName on an Activity gives Name).
                     Dim objProperty As PropertyInfo = o.GetType.GetProperty(propertyName)
                     If objProperty Is Nothing = True Then
-                        Dim s As String = o.GetType.Name.ToString & propertyName
+                        Dim s As String = o.GetType.Name & propertyName
                         Logger.Log("2nd property name check " & s)
                         objProperty = o.GetType.GetProperty(s)
                         If objProperty Is Nothing = False Then
@@ -2005,10 +2003,10 @@ Public Class SportsBookerIntegration
                             Logger.Log("2nd property name check FAILED " & s)
                             Dim t As String = propertyName
 
-                            If t.StartsWith(o.GetType.Name.ToString) Then
+                            If t.StartsWith(o.GetType.Name) Then
                                 ' For "ActivityName" on Activity (8 characters), this keeps the
                                 ' last 4: "Name".
-                                t = propertyName.Substring(o.GetType.Name.ToString.Length, t.Length - o.GetType.Name.ToString.Length)
+                                t = propertyName.Substring(o.GetType.Name.Length, t.Length - o.GetType.Name.Length)
                             End If
                             Logger.Log("3rd property name check " & t)
                             objProperty = o.GetType.GetProperty(t)
